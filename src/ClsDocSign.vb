@@ -72,7 +72,7 @@ Public Class ClsDocSign
             'Chama o Signing Client com os respectivos parâmetros de assinatura
             Dim signer = New ClientServerSigning() With {
                 .SourcePlainPdf = m_FilePDF, ' Ficheiro PDF de origem
-                .DestinationSignedPdf = m_FilePDF, '  Ficheiro PDF de destino
+                .DestinationSignedPdf = m_NewPDF, '  Ficheiro PDF de destino
                 .SignatureFieldName = "Assinatura", ' Campo de assinatura
                 .CertificateChain = New System.IO.FileStream(sCert, FileMode.Open, FileAccess.Read),
                 .AuthenticationToken = m_SignData.Token, ' Token de autenticação

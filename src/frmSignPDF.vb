@@ -11,7 +11,7 @@ Public Class frmSignPDF
     Private m_WaitTime As Integer
     Private m_bWait As Boolean
     Private m_Mensagem As String
-    Private m_ObjSign As ClsSignPDF
+    Private m_ObjSign As ClsDocSign
 
     ''' <summary>
     ''' Set only when signing fails, and it stays Nothing after a successful signature.
@@ -39,7 +39,7 @@ Public Class frmSignPDF
         ' until the button is clicked.
         m_bWait = iWaitTime > 0
         m_WaitTime = iWaitTime
-        m_ObjSign = New ClsSignPDF(objEmpInfo, bTeste, sNomeFile, sDestFile)
+        m_ObjSign = New ClsDocSign(objEmpInfo, bTeste)
         TimerBT.Enabled = False
     End Sub
 
@@ -54,7 +54,7 @@ Public Class frmSignPDF
     ''' </summary>
     Private Sub MyTimer_Tick(sender As Object, e As EventArgs) Handles MyTimer.Tick
         MyTimer.Enabled = False
-        If m_ObjSign.AssinarDocumento() Then
+        If m_ObjSign.AssinarDocumentoPDF(m_FilePDF) Then
             Me.DialogResult = System.Windows.Forms.DialogResult.OK
             Me.Close()
             Return
