@@ -832,7 +832,7 @@ Public Class ClsDocExp
                         'Obter dados da descarga
                         If CInt("" & Dr.GetValue(Dr.GetOrdinal("ComEntrega"))) > 0 Then
                             'Há dados da entrega
-                            sLocal = "" & Dr.GetValue(Dr.GetOrdinal("LocalE"))
+                            sLocal = "" & Dr.GetValue(Dr.GetOrdinal("NomeE"))
                             sMorada = "" & Dr.GetValue(Dr.GetOrdinal("MoradaE"))
                             sLocalidade = "" & Dr.GetValue(Dr.GetOrdinal("LocalidadeE"))
                             sCPostal = "" & Dr.GetValue(Dr.GetOrdinal("CPostalE"))
@@ -1200,7 +1200,7 @@ Public Class ClsDocExp
                                 Quantidades = "" & Dr.GetValue(Dr.GetOrdinal("QuantLinhaDoc"))
                                 .InvoicedQuantity = New InvoicedQuantityType()
                                 .InvoicedQuantity.Value = Quantidades
-                                .InvoicedQuantity.unitCodeListID = "" & Dr.GetValue(Dr.GetOrdinal("UnidLinhaDoc"))
+                                .InvoicedQuantity.unitCode = "" & Dr.GetValue(Dr.GetOrdinal("UnidLinhaDoc"))
 
                                 ' LiquidoLinhaDoc is used for the line's LineExtensionAmount and
                                 ' as the base for the unit price below.
@@ -1281,9 +1281,9 @@ Public Class ClsDocExp
                         End If
 
                     Loop
-                    ' Writes the last held-back line only when BNota shows that text rows were
-                    ' read after the last write inside the loop.
-                    If BNota And m_Empresa.CIUSLine = 0 Then
+                    ' Writes the line still held back in CIUSLine 0 mode, with any text rows read
+                    ' after it.
+                    If LinhaNC >= 0 And m_Empresa.CIUSLine = 0 Then
                         oLinesNC(LinhaNC).Note.Value = Auxlinha
 
                         FieldX = LoadInfoLinhaNC(oLinesNC, LinhaNC)
@@ -1938,7 +1938,7 @@ Public Class ClsDocExp
                         'Obter dados da descarga
                         If CInt("" & Dr.GetValue(Dr.GetOrdinal("ComEntrega"))) > 0 Then
                             'Há dados da entrega
-                            sLocal = "" & Dr.GetValue(Dr.GetOrdinal("LocalE"))
+                            sLocal = "" & Dr.GetValue(Dr.GetOrdinal("NomeE"))
                             sMorada = "" & Dr.GetValue(Dr.GetOrdinal("MoradaE"))
                             sLocalidade = "" & Dr.GetValue(Dr.GetOrdinal("LocalidadeE"))
                             sCPostal = "" & Dr.GetValue(Dr.GetOrdinal("CPostalE"))
@@ -2258,7 +2258,7 @@ Public Class ClsDocExp
                                 Quantidades = "" & Dr.GetValue(Dr.GetOrdinal("QuantLinhaDoc"))
                                 .InvoicedQuantity = New InvoicedQuantityType()
                                 .InvoicedQuantity.Value = Quantidades
-                                .InvoicedQuantity.unitCodeListID = "" & Dr.GetValue(Dr.GetOrdinal("UnidLinhaDoc"))
+                                .InvoicedQuantity.unitCode = "" & Dr.GetValue(Dr.GetOrdinal("UnidLinhaDoc"))
 
                                 dTotalInicialDoc = "" & Dr.GetValue(Dr.GetOrdinal("LiquidoLinhaDoc"))
                                 TotalMercadoriaAcumulada += dTotalInicialDoc
@@ -2329,9 +2329,9 @@ Public Class ClsDocExp
                         End If
 
                     Loop
-                    ' Writes the last held-back line only when text rows were read after the last
-                    ' write in the loop.
-                    If BNota And m_Empresa.CIUSLine = 0 Then
+                    ' Writes the line still held back in CIUSLine 0 mode, with any text rows read
+                    ' after it.
+                    If LinhaNC >= 0 And m_Empresa.CIUSLine = 0 Then
                         oDoc.InvoiceLine(LinhaNC).Note.Value = Auxlinha
 
                         FieldX = LoadInfoLinha(oDoc, LinhaNC)

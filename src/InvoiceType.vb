@@ -436,9 +436,6 @@ Public Class QuantityType
     <System.Xml.Serialization.XmlAttributeAttribute()>  _
     Public unitCode As String
 
-    <System.Xml.Serialization.XmlAttributeAttribute()>  _
-    Public unitCodeListID As String
-
     <System.Xml.Serialization.XmlTextAttribute()>  _
     Public Value As Decimal
 End Class

@@ -161,8 +161,8 @@ Friend Class Leitor
     End Function
 
     ''' <summary>
-    ''' TYPE_INFO and value of one RPC parameter: NVARCHAR (PLP when its maximum is 0xFFFF), INTN
-    ''' and IMAGE. Nothing stands for NULL.
+    ''' TYPE_INFO and value of one RPC parameter: NVARCHAR (PLP when its maximum is 0xFFFF), INTN,
+    ''' DECIMALN and IMAGE. Nothing stands for NULL.
     ''' </summary>
     Public Function Valor() As Object
         Dim iTipo As Integer = Byte1()
@@ -193,6 +193,19 @@ Friend Class Leitor
                     Case Else
                         Throw New NotSupportedException("Inteiro de tamanho não suportado")
                 End Select
+            Case &H6A, &H6C
+                Byte1()
+                Byte1()
+                Dim iEscala As Integer = Byte1()
+                Dim iTamanho As Integer = Byte1()
+                If iTamanho = 0 Then Return Nothing
+                ' Sign byte, then the value times 10^scale as an integer of up to 128 bits.
+                Dim bNegativo As Boolean = Byte1() = 0
+                Dim aPartes(3) As Integer
+                For i As Integer = 0 To (iTamanho - 1) \ 4 - 1
+                    aPartes(i) = Int32()
+                Next
+                Return New Decimal(aPartes(0), aPartes(1), aPartes(2), bNegativo, CByte(iEscala))
             Case &H22
                 Int32()
                 Dim iTamanho As Integer = Int32()

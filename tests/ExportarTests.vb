@@ -1,0 +1,177 @@
+''' <summary>
+''' J2 and J3: the export of an FT and an NC through frmExport, as the start opens it, and the rules
+''' of ClsDocExp that they rest on.
+''' </summary>
+<Collection("ERP")>
+Public Class ExportarTests
+
+    Private Shared Function Exportar(oInfo As ClsRead, sFicheiro As String) As frmExport
+        Dim oDados As New ClsReadData(Ligacao, oInfo.NIF, False, False)
+        Dim oForm As New frmExport(Ligacao, oInfo, oDados, sFicheiro, sFicheiro, False, False)
+        Dim aDialogos = Correr(oForm, Sub() oForm.bt_Export.PerformClick())
+        Assert.Equal({"Exportar dados XML"}, aDialogos)
+        Return oForm
+    End Function
+
+    Private Shared Function Carregar(oInfo As ClsRead, iDoc As Integer) As ClsDocExp
+        Dim oConn As New SqlConnection(Ligacao)
+        oConn.Open()
+        Dim oExp As New ClsDocExp(oConn, oInfo)
+        Assert.True(oExp.GetInfoDocumento(iDoc), oExp.Mensagem)
+        Return oExp
+    End Function
+
+    <Fact>
+    Public Sub ExportaFaturaComPdfAnexo()
+        Fatura()
+        ' The ERP names files with backslashes; MONO_IOMAP lets them stand.
+        Dim sPdf As String = Path.Combine(NovaPasta(), "FT1.pdf").Replace("/", "\")
+        File.WriteAllBytes(sPdf, {37, 80, 68, 70, 45, 49, 46, 52})
+        Dim sXml As String = Path.Combine(NovaPasta(), "FT1.xml")
+
+        Exportar(Empresa(1, "15=" & sPdf), sXml)
+
+        Dim x = Ler(sXml)
+        Dim Texto = Function(sCaminho As String) x.Doc.SelectSingleNode(sCaminho, x.Ns).InnerText
+        Assert.Equal("Invoice", x.Doc.DocumentElement.LocalName)
+        Assert.Equal("FT A/1", Texto("/*/cbc:ID"))
+        Assert.Equal("2024-03-05", Texto("/*/cbc:IssueDate"))
+        Assert.Equal("2024-04-04", Texto("/*/cbc:DueDate"))
+        Assert.Equal("#HASHCODE@ATCERTIFIEDPROGRAM#0aKv#", x.Doc.SelectNodes("/*/cbc:Note", x.Ns)(1).InnerText)
+        Assert.Equal("Obs dois", x.Doc.SelectNodes("/*/cbc:Note", x.Ns)(4).InnerText)
+        Assert.Equal("ENC-77", Texto("/*/cac:OrderReference/cbc:ID"))
+        Assert.Equal("JFX7-1", Texto("/*/cac:AdditionalDocumentReference/cbc:ID[@schemeID='ANG']"))
+        Dim oAnexo As XmlElement = x.Doc.SelectSingleNode("//cac:Attachment/cbc:EmbeddedDocumentBinaryObject", x.Ns)
+        Assert.Equal("FT1.pdf", oAnexo.GetAttribute("filename"))
+        Assert.Equal(File.ReadAllBytes(sPdf), Convert.FromBase64String(oAnexo.InnerText))
+        Assert.Equal("PT509999999", Texto("//cac:AccountingSupplierParty//cac:PartyTaxScheme/cbc:CompanyID"))
+        Assert.Equal("Cliente & Filhos, Lda", Texto("//cac:AccountingCustomerParty//cac:PartyName/cbc:Name"))
+        Assert.Equal("PT501234567", Texto("//cac:AccountingCustomerParty//cac:PartyTaxScheme/cbc:CompanyID"))
+        Assert.Equal("faturas@cliente.pt", Texto("//cac:AccountingCustomerParty//cbc:EndpointID"))
+        Assert.Equal("Armazém Norte", Texto("//cac:Delivery/cac:DeliveryLocation/cbc:ID"))
+        Assert.Equal("Rua da Carga 1", Texto("//cac:Delivery//cac:Address/cbc:StreetName"))
+        Assert.Equal("NOR|23.00|100.00|23.00;ISE|0.00|50.00|0.00",
+                     String.Join(";", x.Doc.SelectNodes("/*/cac:TaxTotal/cac:TaxSubtotal", x.Ns).Cast(Of XmlNode).Select(
+                         Function(n) n.SelectSingleNode("cac:TaxCategory/cbc:ID", x.Ns).InnerText & "|" &
+                                     n.SelectSingleNode("cac:TaxCategory/cbc:Percent", x.Ns).InnerText & "|" &
+                                     n.SelectSingleNode("cbc:TaxableAmount", x.Ns).InnerText & "|" &
+                                     n.SelectSingleNode("cbc:TaxAmount", x.Ns).InnerText)))
+        Assert.Equal("150.00", Texto("//cac:LegalMonetaryTotal/cbc:TaxExclusiveAmount"))
+        Assert.Equal("173.00", Texto("//cac:LegalMonetaryTotal/cbc:PayableAmount"))
+        Dim aLinhas As XmlNodeList = x.Doc.SelectNodes("/*/cac:InvoiceLine", x.Ns)
+        Assert.Equal(2, aLinhas.Count)
+        Dim oQuantidade As XmlElement = aLinhas(0).SelectSingleNode("cbc:InvoicedQuantity", x.Ns)
+        Assert.Equal("2.000", oQuantidade.InnerText)
+        Assert.Equal("C62", oQuantidade.GetAttribute("unitCode"))
+        Assert.Equal("50.00", aLinhas(0).SelectSingleNode("cac:Price/cbc:PriceAmount", x.Ns).InnerText)
+        Assert.Equal("REF100", aLinhas(0).SelectSingleNode("cac:Item/cac:SellersItemIdentification/cbc:ID", x.Ns).InnerText)
+        Assert.Equal("KG", aLinhas(1).SelectSingleNode("cbc:InvoicedQuantity/@unitCode", x.Ns).Value)
+        Assert.Equal("ISE", aLinhas(1).SelectSingleNode("cac:Item/cac:ClassifiedTaxCategory/cbc:ID", x.Ns).InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub ExportaNotaDeCreditoComReferenciaAFatura()
+        Fatura()
+        Documento(2, 2, "NC")
+        Linha(2, 1, 100, "Devolução cola", 1, 50, iOrigem:=1)
+        Linha(2, 2, 101, "Devolução parafuso", 2, 10, 0, "M07", iOrigem:=1)
+        Dim sXml As String = Path.Combine(NovaPasta(), "NC2.xml")
+
+        Exportar(Empresa(2), sXml)
+
+        Dim x = Ler(sXml)
+        Assert.Equal("CreditNote", x.Doc.DocumentElement.LocalName)
+        Assert.Equal("NC A/2", x.Doc.SelectSingleNode("/*/cbc:ID", x.Ns).InnerText)
+        Assert.Equal("381", x.Doc.SelectSingleNode("/*/cbc:CreditNoteTypeCode", x.Ns).InnerText)
+        Assert.Equal("FT A/1", x.Doc.SelectSingleNode("/*/cac:BillingReference/cac:InvoiceDocumentReference/cbc:ID", x.Ns).InnerText)
+        Assert.Equal("Pronto pagamento", x.Doc.SelectSingleNode("/*/cac:PaymentTerms/cbc:Note", x.Ns).InnerText)
+        ' Without a DocumentoCarga row no LocalEntrega matches: the customer's address is used.
+        Assert.Equal("Cais 3", x.Doc.SelectSingleNode("//cac:Delivery/cac:DeliveryLocation/cbc:ID", x.Ns).InnerText)
+        Assert.Equal("Rua do Cliente 5", x.Doc.SelectSingleNode("//cac:Delivery//cac:Address/cbc:StreetName", x.Ns).InnerText)
+        Dim aLinhas As XmlNodeList = x.Doc.SelectNodes("/*/cac:CreditNoteLine", x.Ns)
+        Assert.Equal(2, aLinhas.Count)
+        Assert.Equal("1.000", aLinhas(0).SelectSingleNode("cbc:CreditedQuantity", x.Ns).InnerText)
+        Assert.Equal("Devolução parafuso", aLinhas(1).SelectSingleNode("cac:Item/cbc:Name", x.Ns).InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub AgrupaLinhasDeTextoConformeCIUSLine()
+        Fatura()
+        Dim LerNotas = Function(sCIUSLine As String)
+                           Dim oExp As ClsDocExp = Carregar(Empresa(1, "14=" & sCIUSLine), 1)
+                           Assert.True(oExp.LoadDocumentoFT(New InvoiceType), oExp.Mensagem)
+                           Dim oDoc As New XmlDocument()
+                           oDoc.LoadXml(oExp.DadosXML)
+                           Dim oNs = Espacos(oDoc)
+                           Return oDoc.SelectNodes("/*/cac:InvoiceLine", oNs).Cast(Of XmlNode).Select(
+                               Function(l) String.Join("+", l.SelectNodes("cbc:Note", oNs).Cast(Of XmlNode).Select(Function(n) n.InnerText))).ToArray()
+                       End Function
+
+        ' CIUSLine 1: a text line leads the note of the next product line.
+        Assert.Equal({"Cola branca", "Lote 7+Parafuso"}, LerNotas("1"))
+        ' CIUSLine 0: a text line joins the note of the product line before it, and the last
+        ' product line is written too.
+        Assert.Equal({"Cola branca+Lote 7", "Parafuso"}, LerNotas("0"))
+    End Sub
+
+    <Fact>
+    Public Sub IsencaoDaTaxaZero()
+        Fatura()
+        Dim Isencoes = Function()
+                           Dim oExp As ClsDocExp = Carregar(Empresa(1), 1)
+                           Assert.True(oExp.LoadDocumentoFT(New InvoiceType), oExp.Mensagem)
+                           Dim oDoc As New XmlDocument()
+                           oDoc.LoadXml(oExp.DadosXML)
+                           Dim oNs = Espacos(oDoc)
+                           Dim Valores = Function(sCaminho As String) String.Join("|", oDoc.SelectNodes(sCaminho, oNs).Cast(Of XmlNode).Select(Function(n) n.InnerText))
+                           Return (Documento:=Valores("//cac:TaxSubtotal/cac:TaxCategory/cbc:*[starts-with(local-name(), 'TaxExemption')]"),
+                                   Linha:=Valores("//cac:InvoiceLine[cbc:ID='003']/cac:Item/cac:AdditionalItemProperty/cbc:Value"),
+                                   Outras:=oDoc.SelectNodes("//cac:InvoiceLine[cbc:ID='001']/cac:Item/cac:AdditionalItemProperty", oNs).Count)
+                       End Function
+
+        Dim oM07 = Isencoes()
+        Assert.Equal("M07|Isento artigo 9.º do CIVA", oM07.Documento)
+        Assert.Equal("M07|Isento artigo 9.º do CIVA", oM07.Linha)
+        Assert.Equal(0, oM07.Outras)
+        ' The line's exemption wins over the document's, and its AT code over its own code; the
+        ' document's reason is looked up under the chosen code.
+        Sql("UPDATE LinhaDocumento SET CodIIvaLinhaDoc = @p0 WHERE NumLinhaDoc = 3", "X99")
+        Dim oX99 = Isencoes()
+        Assert.Equal("M40|", oX99.Documento)
+        Assert.Equal("M40|Não sujeito", oX99.Linha)
+    End Sub
+
+    <Fact>
+    Public Sub PdfEmFaltaFalhaAExportacao()
+        Fatura()
+        Dim oExp As ClsDocExp = Carregar(Empresa(1, "15=" & Path.Combine(NovaPasta(), "nao-existe.pdf").Replace("/", "\")), 1)
+        Assert.False(oExp.LoadDocumentoFT(New InvoiceType))
+        Assert.StartsWith("Documento PDF não existe (F):", oExp.Mensagem)
+        Assert.Equal("", oExp.DadosXML)
+    End Sub
+
+    <Fact>
+    Public Sub JanelaRecusaOutrosTiposDeDocumento()
+        Fatura()
+        Documento(3, 3, "ND")
+        Documento(4, 4, "GR")
+        Dim Abrir = Function(iDoc As Integer)
+                        Dim oInfo As ClsRead = Empresa(iDoc)
+                        Dim oForm As New frmExport(Ligacao, oInfo, New ClsReadData(Ligacao, oInfo.NIF, False, False), "x.xml", "x.xml", False, False)
+                        oForm.Show()
+                        oForm.Close()
+                        Return oForm
+                    End Function
+
+        Dim oND As frmExport = Abrir(3)
+        Assert.Equal("ND: tipo de exportação não disponível...", oND.lblInfo.Text)
+        Assert.Equal(Color.Red, oND.lblInfo.BackColor)
+        Assert.False(oND.bt_Export.Enabled)
+        Dim oGR As frmExport = Abrir(4)
+        Assert.Equal("Documento não autorizado para para este tipo de mensagem", oGR.lblInfo.Text)
+        Assert.False(oGR.bt_Export.Enabled)
+        Dim oFT As frmExport = Abrir(1)
+        Assert.Equal("FT A/1", oFT.lblDoc.Text)
+        Assert.True(oFT.bt_Export.Enabled)
+    End Sub
+End Class
