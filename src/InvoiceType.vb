@@ -51,55 +51,45 @@ Public Class InvoiceType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="SupplierPartyType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class SupplierPartyType1
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
     Public CustomerAssignedAccountID As CustomerAssignedAccountIDType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public Party As PartySupplierType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class PartySupplierType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public PartyName As PartyNameType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public PostalAddress As AddressType1
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public PartyTaxScheme As PartyTaxSchemeType1
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public PartyLegalEntity As PartyLegalEntityType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public Contact As ContactType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class ASSupplierType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public Party As ASPartySupplierType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class ASPartySupplierType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public PartyName As PartyNameType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public PostalAddress As AddressType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public PartyTaxScheme As PartyTaxSchemeType1
 End Class
 
@@ -128,7 +118,7 @@ Public Class AddressType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="AddressType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class AddressType1
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
@@ -140,7 +130,6 @@ Public Class AddressType1
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
     Public PostalZone As PostalZoneType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public Country As CountryType1
 End Class
 
@@ -153,7 +142,7 @@ Public Class CountryType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="CountryType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class CountryType1
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
@@ -161,18 +150,17 @@ Public Class CountryType1
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="PartyTaxSchemeType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class PartyTaxSchemeType1
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
     Public CompanyID As CompanyIDType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public TaxScheme As TaxSchemeType1
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="TaxSchemeType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class TaxSchemeType1
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
@@ -199,29 +187,27 @@ Public Class ContactType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="DeliveryType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class DeliveryType1
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
     Public ActualDeliveryDate As ActualDeliveryDateType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public DeliveryLocation As LocationType1
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="LocationType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class LocationType1
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
     Public ID As IDType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public Address As AddressType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="TaxTotalType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class TaxTotalType1
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
@@ -232,7 +218,7 @@ Public Class TaxTotalType1
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=True, [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=True, [Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class TaxTotalTypeTaxSubtotal
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
@@ -241,12 +227,11 @@ Public Class TaxTotalTypeTaxSubtotal
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
     Public TaxAmount As TaxAmountType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public TaxCategory As TaxTotalTypeTaxSubtotalTaxCategory
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=True, [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=True, [Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class TaxTotalTypeTaxSubtotalTaxCategory
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
@@ -261,12 +246,11 @@ Public Class TaxTotalTypeTaxSubtotalTaxCategory
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
     Public TaxExemptionReason As TaxExemptionReasonType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public TaxScheme As TaxSchemeType1
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="TaxCategoryType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class TaxCategoryType1
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
@@ -278,12 +262,11 @@ Public Class TaxCategoryType1
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
     Public TaxExemptionReason As TaxExemptionReasonType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public TaxScheme As TaxSchemeType1
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="MonetaryTotalType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class MonetaryTotalType1
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
@@ -300,7 +283,7 @@ Public Class MonetaryTotalType1
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="InvoiceLineType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class InvoiceLineType1
 
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
@@ -315,10 +298,8 @@ Public Class InvoiceLineType1
     <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
     Public LineExtensionAmount As LineExtensionAmountType
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public Item As ItemType1
 
-    <System.Xml.Serialization.XmlElementAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
     Public Price As PriceType
 End Class
 
@@ -447,7 +428,7 @@ Public Class InvoicedQuantityType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="PercentType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:BasicComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
 Public Class PercentType1
 
     <System.Xml.Serialization.XmlTextAttribute()>  _
@@ -588,14 +569,14 @@ Public Class TaxExemptionReasonType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="NameType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:BasicComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
 Public Class NameType1
     Inherits TextType
 End Class
 
 ' Types that AppResponse.vb and ItemType1.vb name for fields that nothing fills.
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="DocumentReferenceType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class DocumentReferenceType1
 End Class
 
@@ -605,22 +586,22 @@ Public Class BillingReferenceLineType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="ContactType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class ContactType1
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:espap:names:specification:ubl:schema:xsd:BasicComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
 Public Class InputType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:espap:names:specification:ubl:schema:xsd:BasicComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
 Public Class ReceivedDateType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:espap:names:specification:ubl:schema:xsd:BasicComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
 Public Class DestinationEmailType
 End Class
 
@@ -630,22 +611,22 @@ Public Class AmountType2
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:espap:names:specification:ubl:schema:xsd:BasicComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
 Public Class ConsentIndicatorType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:espap:names:specification:ubl:schema:xsd:BasicComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
 Public Class ConsentDisclaimerTextType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:espap:names:specification:ubl:schema:xsd:BasicComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
 Public Class GoodsIndicatorType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:espap:names:specification:ubl:schema:xsd:BasicComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")>  _
 Public Class ServiceConfirmationType
 End Class
 
@@ -660,6 +641,6 @@ Public Class CommodityClassificationType
 End Class
 
 <System.SerializableAttribute(),  _
- System.Xml.Serialization.XmlTypeAttribute(TypeName:="ItemPropertyType", [Namespace]:="urn:espap:names:specification:ubl:schema:xsd:AggregateComponents-2")>  _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")>  _
 Public Class ItemPropertyType1
 End Class

@@ -105,6 +105,17 @@ Friend Module Ambiente
     End Sub
 
     ''' <summary>
+    ''' A ClsDocExp on its own open connection, with the document loaded as frmExport loads it.
+    ''' </summary>
+    Friend Function Carregar(oInfo As ClsRead, iDoc As Integer) As ClsDocExp
+        Dim oConn As New SqlConnection(Ligacao)
+        oConn.Open()
+        Dim oExp As New ClsDocExp(oConn, oInfo)
+        Assert.True(oExp.GetInfoDocumento(iDoc), oExp.Mensagem)
+        Return oExp
+    End Function
+
+    ''' <summary>
     ''' Writes PrgCIUS.txt into a new folder and reads it as the start does.
     ''' </summary>
     Friend Function Empresa(iDocID As Integer, ParamArray aLinhas() As String) As ClsRead

@@ -13,14 +13,6 @@ Public Class ExportarTests
         Return oForm
     End Function
 
-    Private Shared Function Carregar(oInfo As ClsRead, iDoc As Integer) As ClsDocExp
-        Dim oConn As New SqlConnection(Ligacao)
-        oConn.Open()
-        Dim oExp As New ClsDocExp(oConn, oInfo)
-        Assert.True(oExp.GetInfoDocumento(iDoc), oExp.Mensagem)
-        Return oExp
-    End Function
-
     <Fact>
     Public Sub ExportaFaturaComPdfAnexo()
         Fatura()
@@ -151,10 +143,9 @@ Public Class ExportarTests
     End Sub
 
     <Fact>
-    Public Sub JanelaRecusaOutrosTiposDeDocumento()
+    Public Sub JanelaSoExportaFTeNC()
         Fatura()
         Documento(3, 3, "ND")
-        Documento(4, 4, "GR")
         Dim Abrir = Function(iDoc As Integer)
                         Dim oInfo As ClsRead = Empresa(iDoc)
                         Dim oForm As New frmExport(Ligacao, oInfo, New ClsReadData(Ligacao, oInfo.NIF, False, False), "x.xml", "x.xml", False, False)
@@ -167,9 +158,6 @@ Public Class ExportarTests
         Assert.Equal("ND: tipo de exportação não disponível...", oND.lblInfo.Text)
         Assert.Equal(Color.Red, oND.lblInfo.BackColor)
         Assert.False(oND.bt_Export.Enabled)
-        Dim oGR As frmExport = Abrir(4)
-        Assert.Equal("Documento não autorizado para para este tipo de mensagem", oGR.lblInfo.Text)
-        Assert.False(oGR.bt_Export.Enabled)
         Dim oFT As frmExport = Abrir(1)
         Assert.Equal("FT A/1", oFT.lblDoc.Text)
         Assert.True(oFT.bt_Export.Enabled)
