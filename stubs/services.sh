@@ -18,6 +18,7 @@ if [ -z "${DISPLAY:-}" ]; then
     Xvfb :99 -screen 0 1280x800x24 >/dev/null 2>&1 &
     SERVICOS_PIDS+=($!)
     export DISPLAY=:99
+    for _ in $(seq 1 50); do [ -S /tmp/.X11-unix/X99 ] && break; sleep 0.2; done
 fi
 export MONO_IOMAP=all
 
