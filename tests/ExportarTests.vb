@@ -14,6 +14,33 @@ Public Class ExportarTests
     End Function
 
     <Fact>
+    Public Sub ObtemOCabecalhoDoDocumento()
+        Fatura()
+        Documento(4, 4, "GR")
+        Dim oConn As New SqlConnection(Ligacao)
+        oConn.Open()
+        Dim oExp As New ClsDocExp(oConn, Empresa(1))
+
+        Assert.True(oExp.GetInfoDocumento(1), oExp.Mensagem)
+        Assert.Equal(("FT", "FT A/1", 1, "FT", "A"), (oExp.Tipo, oExp.NumeroTxt, oExp.DocNumero, oExp.DocSigla, oExp.DocSerie))
+        Assert.False(oExp.GetInfoDocumento(4))
+        Assert.Equal("Documento não autorizado para para este tipo de mensagem", oExp.Mensagem)
+        Assert.False(oExp.GetInfoDocumento(99))
+        Assert.Equal("Documento não existe", oExp.Mensagem)
+        Assert.Equal("", oExp.Tipo)
+
+        ' A statement that fails reaches the caller with the server's message.
+        Sql("ALTER TABLE TipoDocumento RENAME COLUMN SaftTipoDoc TO SaftTipoDocAntigo")
+        Try
+            Assert.False(oExp.GetInfoDocumento(1))
+            Assert.StartsWith("Obter Documento:", oExp.Mensagem)
+            Assert.Contains("safttipodoc", oExp.Mensagem)
+        Finally
+            Sql("ALTER TABLE TipoDocumento RENAME COLUMN SaftTipoDocAntigo TO SaftTipoDoc")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ExportaFaturaComPdfAnexo()
         Fatura()
         ' The ERP names files with backslashes; MONO_IOMAP lets them stand.
