@@ -140,6 +140,17 @@ Friend Module Ambiente
         Return (oDoc, Espacos(oDoc))
     End Function
 
+    ''' <summary>
+    ''' The XML text that LoadDocumentoFT builds for document 1.
+    ''' </summary>
+    Friend Function XmlDaFatura(oInfo As ClsRead) As (Doc As XmlDocument, Ns As XmlNamespaceManager)
+        Dim oExp As ClsDocExp = Carregar(oInfo, 1)
+        Assert.True(oExp.LoadDocumentoFT(New InvoiceType), oExp.Mensagem)
+        Dim oDoc As New XmlDocument()
+        oDoc.LoadXml(oExp.DadosXML)
+        Return (oDoc, Espacos(oDoc))
+    End Function
+
     Friend Function Espacos(oDoc As XmlDocument) As XmlNamespaceManager
         Dim oNs As New XmlNamespaceManager(oDoc.NameTable)
         oNs.AddNamespace("cbc", "urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")

@@ -117,13 +117,9 @@ Public Class ExportarTests
     Public Sub AgrupaLinhasDeTextoConformeCIUSLine()
         Fatura()
         Dim LerNotas = Function(sCIUSLine As String)
-                           Dim oExp As ClsDocExp = Carregar(Empresa(1, "14=" & sCIUSLine), 1)
-                           Assert.True(oExp.LoadDocumentoFT(New InvoiceType), oExp.Mensagem)
-                           Dim oDoc As New XmlDocument()
-                           oDoc.LoadXml(oExp.DadosXML)
-                           Dim oNs = Espacos(oDoc)
-                           Return oDoc.SelectNodes("/*/cac:InvoiceLine", oNs).Cast(Of XmlNode).Select(
-                               Function(l) String.Join("+", l.SelectNodes("cbc:Note", oNs).Cast(Of XmlNode).Select(Function(n) n.InnerText))).ToArray()
+                           Dim x = XmlDaFatura(Empresa(1, "14=" & sCIUSLine))
+                           Return x.Doc.SelectNodes("/*/cac:InvoiceLine", x.Ns).Cast(Of XmlNode).Select(
+                               Function(l) String.Join("+", l.SelectNodes("cbc:Note", x.Ns).Cast(Of XmlNode).Select(Function(n) n.InnerText))).ToArray()
                        End Function
 
         ' CIUSLine 1: a text line leads the note of the next product line.
@@ -137,15 +133,11 @@ Public Class ExportarTests
     Public Sub IsencaoDaTaxaZero()
         Fatura()
         Dim Isencoes = Function()
-                           Dim oExp As ClsDocExp = Carregar(Empresa(1), 1)
-                           Assert.True(oExp.LoadDocumentoFT(New InvoiceType), oExp.Mensagem)
-                           Dim oDoc As New XmlDocument()
-                           oDoc.LoadXml(oExp.DadosXML)
-                           Dim oNs = Espacos(oDoc)
-                           Dim Valores = Function(sCaminho As String) String.Join("|", oDoc.SelectNodes(sCaminho, oNs).Cast(Of XmlNode).Select(Function(n) n.InnerText))
+                           Dim x = XmlDaFatura(Empresa(1))
+                           Dim Valores = Function(sCaminho As String) String.Join("|", x.Doc.SelectNodes(sCaminho, x.Ns).Cast(Of XmlNode).Select(Function(n) n.InnerText))
                            Return (Documento:=Valores("//cac:TaxSubtotal/cac:TaxCategory/cbc:*[starts-with(local-name(), 'TaxExemption')]"),
                                    Linha:=Valores("//cac:InvoiceLine[cbc:ID='003']/cac:Item/cac:AdditionalItemProperty/cbc:Value"),
-                                   Outras:=oDoc.SelectNodes("//cac:InvoiceLine[cbc:ID='001']/cac:Item/cac:AdditionalItemProperty", oNs).Count)
+                                   Outras:=x.Doc.SelectNodes("//cac:InvoiceLine[cbc:ID='001']/cac:Item/cac:AdditionalItemProperty", x.Ns).Count)
                        End Function
 
         Dim oM07 = Isencoes()
