@@ -15,10 +15,11 @@ parar_servicos() {
 }
 
 if [ -z "${DISPLAY:-}" ]; then
-    Xvfb :99 -screen 0 1280x800x24 >/dev/null 2>&1 &
+    # Xvfb takes the first free display and writes its number once it accepts clients.
+    Xvfb -displayfd 3 -screen 0 1280x800x24 3>"$SERVICOS_DIR/display" >/dev/null 2>&1 &
     SERVICOS_PIDS+=($!)
-    export DISPLAY=:99
-    for _ in $(seq 1 50); do [ -S /tmp/.X11-unix/X99 ] && break; sleep 0.2; done
+    for _ in $(seq 1 50); do [ -s "$SERVICOS_DIR/display" ] && break; sleep 0.2; done
+    export DISPLAY=:$(cat "$SERVICOS_DIR/display")
 fi
 export MONO_IOMAP=all
 
