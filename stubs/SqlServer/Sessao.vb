@@ -44,13 +44,10 @@ Friend Class Sessao
                         Case &H6
                             oResposta.Done(DONE_ATTN, 0)
                     End Select
-                Catch ex As PostgresException
-                    oResposta = New Tokens()
-                    oResposta.Erro(50000, 16, ex.MessageText)
-                    oResposta.Done(DONE_ERROR, 0)
                 Catch ex As Exception When TypeOf ex Is NpgsqlException OrElse TypeOf ex Is NotSupportedException
+                    ' PostgreSQL's own text, without the SQLSTATE that Message puts in front.
                     oResposta = New Tokens()
-                    oResposta.Erro(50000, 16, ex.Message)
+                    oResposta.Erro(50000, 16, If(TryCast(ex, PostgresException)?.MessageText, ex.Message))
                     oResposta.Done(DONE_ERROR, 0)
                 End Try
                 Enviar(oResposta.ToArray())
@@ -150,7 +147,7 @@ Friend Class Sessao
             m_Pg?.Dispose()
             m_Pg = New NpgsqlConnection(oLigacao.ConnectionString)
             m_Pg.Open()
-        Catch ex As Exception When TypeOf ex Is NpgsqlException
+        Catch ex As NpgsqlException
             m_Pg = Nothing
             oResposta.Erro(18456, 14, "Login failed for user '" & sUtilizador & "'. " & ex.Message)
             oResposta.Done(DONE_ERROR, 0)
