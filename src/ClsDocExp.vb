@@ -156,9 +156,11 @@ Public Class ClsDocExp
             Dr.Close()
 
         Catch ex As DataException
+            Dr.Close()
             GetInfoDocumento = False
             m_Messagem = "Dados Documento(D):" & ex.Message
         Catch ex As Exception
+            Dr.Close()
             GetInfoDocumento = False
             m_Messagem = "Dados Documento(G):" & ex.Message
         End Try

@@ -38,6 +38,18 @@ Public Class ExportarTests
         Finally
             Sql("ALTER TABLE TipoDocumento RENAME COLUMN SaftTipoDocAntigo TO SaftTipoDoc")
         End Try
+
+        ' A null that fails to convert is reported, and the connection serves the next document.
+        Sql("ALTER TABLE Documento ALTER COLUMN TxtNumDocumento DROP NOT NULL")
+        Try
+            Sql("UPDATE Documento SET TxtNumDocumento = NULL WHERE IdDocumento = 4")
+            Assert.False(oExp.GetInfoDocumento(4))
+            Assert.StartsWith("Dados Documento(G):", oExp.Mensagem)
+            Assert.True(oExp.GetInfoDocumento(1), oExp.Mensagem)
+        Finally
+            Sql("DELETE FROM Documento WHERE IdDocumento = 4")
+            Sql("ALTER TABLE Documento ALTER COLUMN TxtNumDocumento SET NOT NULL")
+        End Try
     End Sub
 
     <Fact>
@@ -111,6 +123,12 @@ Public Class ExportarTests
         Assert.Equal(2, aLinhas.Count)
         Assert.Equal("1.000", aLinhas(0).SelectSingleNode("cbc:CreditedQuantity", x.Ns).InnerText)
         Assert.Equal("Devolução parafuso", aLinhas(1).SelectSingleNode("cac:Item/cbc:Name", x.Ns).InnerText)
+        Assert.Equal("KG", aLinhas(1).SelectSingleNode("cbc:CreditedQuantity/@unitCode", x.Ns).Value)
+
+        ' CIUSLine 0 writes the last product line too.
+        Dim oExp As ClsDocExp = Carregar(Empresa(2, "14=0"), 2)
+        Assert.True(oExp.LoadDocumentoNC(), oExp.Mensagem)
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(oExp.DadosXML, "<cac:CreditNoteLine>").Count)
     End Sub
 
     <Fact>
