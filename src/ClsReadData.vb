@@ -243,6 +243,7 @@ Public Class ClsReadData
 
             Rslt = (bErro = False) And (iCount = 7)
         Catch ex As Exception
+            m_Conn.Close()
             Rslt = False
             m_Mensagem = ex.Message
         End Try
@@ -337,6 +338,8 @@ Public Class ClsReadData
         Catch ex As Exception
             m_Mensagem = "Registar assinatura:" & ex.Message
             Rslt = False
+        Finally
+            m_Conn?.Close()
         End Try
 
         Return Rslt

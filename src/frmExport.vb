@@ -28,7 +28,7 @@ Public Class frmExport
     Private m_SignXML As Boolean
     Private m_AmbienteTeste As Boolean
     ''' <summary>
-    ''' sConn is opened on Load. sFileOrigem is the default export path and the signing input.
+    ''' sConn is opened on Load. sFileOrigem is the default export path; the file written is the signing input.
     ''' sFileSigned is the signing output. The sign option is offered only when bSignXML is True.
     ''' </summary>
     Public Sub New(ByVal sConn As String, InfoDoc As ClsRead, ObjSig As ClsReadData, sFileOrigem As String, sFileSigned As String, bSignXML As Boolean, bTeste As Boolean)
@@ -215,7 +215,7 @@ Public Class frmExport
                         ' and is replaced by the save dialog's choice.
                         xmlDOC.Save(Me.lblNome.Text)
                         addText("Exportação XML:")
-                        addText("  > " & m_FileExport)
+                        addText("  > " & Me.lblNome.Text)
                         addText("Concluída com sucesso")
 
                         ' Signing happens only when the form was opened with signing and the box
@@ -232,6 +232,7 @@ Public Class frmExport
                     Catch err As Exception
                         MsgBox(err.Message, vbCritical, "Exportar dados XML")
                         Me.lblInfo.Text = err.Message
+                        bRes = False
                     End Try
                 End If
 
@@ -259,7 +260,7 @@ Public Class frmExport
                     Try
                         xmlDOC.Save(Me.lblNome.Text)
                         addText("Exportação XML:")
-                        addText("  > " & m_FileExport)
+                        addText("  > " & Me.lblNome.Text)
                         addText("Concluída com sucesso")
 
                         If Not m_SignXML Or Not chkSign.Checked Then
@@ -271,6 +272,7 @@ Public Class frmExport
                     Catch err As Exception
                         MsgBox(err.Message, vbCritical, "Exportar dados XML")
                         Me.lblInfo.Text = err.Message
+                        bRes = False
                     End Try
                 End If
             Else
@@ -291,9 +293,9 @@ Public Class frmExport
 
             addText("Assinar documento XML:")
             addText("  >" & m_FileSigned)
-            ' Reads m_FileExport and writes m_FileSigned, using the credentials and certificate
-            ' from the ObjSig passed to the constructor.
-            xmlManager = New SignXMLSS.Xml.XmlManager(m_AmbienteTeste, m_ObjSign.AuthorizerID, m_ObjSign.AuthorizerSecret, m_ObjSign.Token, m_ObjSign.Certificado, m_ObjSign.certAlias, m_FileExport, m_FileSigned)
+            ' Reads the exported file (lblNome) and writes m_FileSigned, using the credentials and
+            ' certificate from the ObjSig passed to the constructor.
+            xmlManager = New SignXMLSS.Xml.XmlManager(m_AmbienteTeste, m_ObjSign.AuthorizerID, m_ObjSign.AuthorizerSecret, m_ObjSign.Token, m_ObjSign.Certificado, m_ObjSign.certAlias, Me.lblNome.Text, m_FileSigned)
 
             If xmlManager.Sign Then
                 bRes = True

@@ -8,8 +8,8 @@ Imports System.Text.RegularExpressions
 Public Class AssinarTests
     Private Const TABELA As Integer = 3
 
-    Private Shared Function Dados(Optional bArqBD As Boolean = False) As ClsReadData
-        Return New ClsReadData(Ligacao, "509999999", True, bArqBD) With {.DocID = 1, .Tabela = TABELA}
+    Private Shared Function Dados(Optional bArqBD As Boolean = False, Optional sLigacao As String = Nothing) As ClsReadData
+        Return New ClsReadData(If(sLigacao, Ligacao), "509999999", True, bArqBD) With {.DocID = 1, .Tabela = TABELA}
     End Function
 
     Private Shared Function Registo() As (DocSign As Integer, FileSign As String, AuthSign As String, DtHrSign As String, DataFile As Byte())
@@ -43,10 +43,15 @@ Public Class AssinarTests
         Fatura()
         Dim oInfo As ClsRead = Empresa(1)
         Dim sExport As String = Path.Combine(NovaPasta(), "FT1.xml")
+        Dim sEscolhido As String = Path.Combine(NovaPasta(), "FT1-escolhido.xml")
         Dim sAssinado As String = Path.Combine(NovaPasta(), "FT1_assinado.xml")
         Dim oForm As New frmExport(Ligacao, oInfo, Dados(), sExport, sAssinado, True, True)
 
-        Dim aDialogos = Correr(oForm, Sub() oForm.bt_Export.PerformClick())
+        ' The file chosen in the save dialog is the one written and signed.
+        Dim aDialogos = Correr(oForm, Sub()
+                                          oForm.lblNome.Text = sEscolhido
+                                          oForm.bt_Export.PerformClick()
+                                      End Sub)
 
         Assert.Equal({oForm.Text}, aDialogos)
         Assert.False(oForm.Visible)
@@ -90,7 +95,10 @@ Public Class AssinarTests
         Dim sOrigem As String = NovoXml()
         Dim sAssinado As String = Path.Combine(NovaPasta(), "FT1_assinado.xml")
 
-        Dim oForm As New frmSignXML("Assinar XML", Dados(), True, sOrigem, sAssinado)
+        ' One pooled connection: the later signature has it only when the first gave it back.
+        Dim sUmaLigacao As String = Ligacao & ";Max Pool Size=1;Connect Timeout=3"
+
+        Dim oForm As New frmSignXML("Assinar XML", Dados(sLigacao:=sUmaLigacao), True, sOrigem, sAssinado)
         Correr(oForm)
         Assert.False(oForm.Visible)
         AssinadoPeloStandIn(sAssinado)
@@ -98,7 +106,7 @@ Public Class AssinarTests
         Assert.Null(Registo().DataFile)
 
         ' A later signature updates the row.
-        Correr(New frmSignXML("Assinar XML", Dados(), True, sOrigem, sAssinado))
+        Correr(New frmSignXML("Assinar XML", Dados(sLigacao:=sUmaLigacao), True, sOrigem, sAssinado))
         Assert.Equal(3, Registo().DocSign)
     End Sub
 
