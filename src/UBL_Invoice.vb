@@ -35,9 +35,9 @@ Public Class UBL_Invoice
         Dim bOk As Boolean = True
         Dim serializer As New XmlSerializer(GetType(InvoiceType))
         Try
-            Dim reader As TextReader = New StreamReader(FullNameXml)
-            m_dados = serializer.Deserialize(reader)
-            reader.Close()
+            Using reader As TextReader = New StreamReader(FullNameXml)
+                m_dados = serializer.Deserialize(reader)
+            End Using
         Catch ex As IOException
             m_Mensagem = "Erro IO:" & ex.Message
             bOk = False
@@ -59,11 +59,11 @@ Public Class UBL_Invoice
             ' The False argument overwrites any existing file. Code page 28591 is ISO-8859-1, so
             ' the XML declaration names that encoding, and characters outside Latin-1 are written
             ' as replacement characters.
-            Dim sWriter As New StreamWriter(FullNameXml,
+            Using sWriter As New StreamWriter(FullNameXml,
                                             False,
                                             System.Text.Encoding.GetEncoding(28591))
-            serializer.Serialize(sWriter, m_dados)
-            sWriter.Close()
+                serializer.Serialize(sWriter, m_dados)
+            End Using
         Catch ex As IOException
             m_Mensagem = "Erro IO:" & ex.Message
             bOk = False

@@ -54,6 +54,14 @@ Public Class UblTests
         File.WriteAllText(sNotaCredito, "<CreditNote xmlns=""urn:oasis:names:specification:ubl:schema:xsd:CreditNote-2"" />")
         Assert.False(oUbl.ReadXML(sNotaCredito))
         Assert.StartsWith("Erro Geral:", oUbl.Mensagem)
+
+        ' A write that fails partway gives the file back: the next write to it succeeds.
+        Dim sFicheiro As String = Path.Combine(NovaPasta(), "FT1.xml")
+        oUbl.Dados.ID = New IDType With {.Value = "FT A/" & ChrW(&HD800)}
+        Assert.False(oUbl.WriteXML(sFicheiro))
+        Assert.StartsWith("Erro Geral:", oUbl.Mensagem)
+        oUbl.Dados.ID.Value = "FT A/1"
+        Assert.True(oUbl.WriteXML(sFicheiro), oUbl.Mensagem)
     End Sub
 
     <Fact>
