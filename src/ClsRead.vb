@@ -164,7 +164,7 @@ Public Class ClsRead
     Public Function ReadFile() As Boolean
         Dim bOK As Boolean = True
 
-        Dim fs As FileStream
+        Dim fs As FileStream = Nothing
         Dim sr As StreamReader
         Dim linha As String
         ' 1.5 is used only to find the current culture's decimal separator: "#.#" gives "1.5" or
@@ -247,10 +247,11 @@ Public Class ClsRead
                     End Select
                 End If
             End While
-            fs.Close()
         Catch ex As IOException
             m_Mensagem = "ERRO AO LER DADOS EMPRESA >" & ex.Message
             bOK = False
+        Finally
+            fs?.Close()
         End Try
 
         Return bOK

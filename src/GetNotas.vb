@@ -57,7 +57,7 @@ Public Class GetNotas
             m_City = aTemp(2)
             m_CPostal = aTemp(3)
             ' Example: "1234-567 Cidade" with City "Cidade" gives "1234-567".
-            m_CPostal = m_CPostal.Replace(m_City, "")
+            If m_City <> "" Then m_CPostal = m_CPostal.Replace(m_City, "")
             m_CPostal = m_CPostal.Replace(" ", "")
         Catch ex As Exception
 
