@@ -125,10 +125,13 @@ Public Class ExportarTests
         Assert.Equal("Devolução parafuso", aLinhas(1).SelectSingleNode("cac:Item/cbc:Name", x.Ns).InnerText)
         Assert.Equal("KG", aLinhas(1).SelectSingleNode("cbc:CreditedQuantity/@unitCode", x.Ns).Value)
 
-        ' CIUSLine 0 writes the last product line too.
+        ' CIUSLine 0 writes the last product line too; a matching delivery place gives its name.
+        Sql("INSERT INTO DocumentoCarga (IdDocumento, Tipo, Morada, Localidade, CPostal, Pais) VALUES (2, 1, @p0, @p1, @p2, @p3)",
+            "Rua da Carga 1", "Porto", "40000000", "PT")
         Dim oExp As ClsDocExp = Carregar(Empresa(2, "14=0"), 2)
         Assert.True(oExp.LoadDocumentoNC(), oExp.Mensagem)
         Assert.Equal(2, Text.RegularExpressions.Regex.Matches(oExp.DadosXML, "<cac:CreditNoteLine>").Count)
+        Assert.Contains(">Armazém Norte<", oExp.DadosXML)
     End Sub
 
     <Fact>
