@@ -1,8 +1,8 @@
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' J4, J5 and J6 behind the signing gate: ClsReadData in test mode, with DocID and Tabela set, handed
-''' to the windows that the start opens, and the DocumentoSign row each signature leaves.
+''' Signing behind the signing gate: ClsReadData in test mode, with DocID and Tabela set, handed to
+''' the windows that the start opens, and the DocumentoSign row each signature leaves.
 ''' </summary>
 <Collection("ERP")>
 Public Class AssinarTests

@@ -1,6 +1,6 @@
 ''' <summary>
-''' J2 and J3: the export of an FT and an NC through frmExport, as the start opens it, and the rules
-''' of ClsDocExp that they rest on.
+''' The export of an FT and an NC through frmExport, as the start opens it, and the rules of
+''' ClsDocExp that they rest on.
 ''' </summary>
 <Collection("ERP")>
 Public Class ExportarTests

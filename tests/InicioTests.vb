@@ -1,5 +1,5 @@
 ''' <summary>
-''' J1, J7 and J8: the start's command line, PrgCIUS.txt, the signing gate and the message window.
+''' The start's command line, PrgCIUS.txt, the signing gate and the message window.
 ''' </summary>
 <Collection("ERP")>
 Public Class InicioTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J9 and J10: the typed invoice written and read by UBL_Invoice, and GetNotas.
+''' The typed invoice written and read by UBL_Invoice, and GetNotas.
 ''' </summary>
 <Collection("ERP")>
 Public Class UblTests
