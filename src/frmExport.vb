@@ -1,4 +1,3 @@
-Imports LorvoLio.SignXMLCC.Ubl2
 Imports System.Xml
 Imports System.IO
 Imports Newtonsoft.Json
@@ -61,7 +60,7 @@ Public Class frmExport
         m_AmbienteTeste = bTeste
     End Sub
 
-    Private Sub frmEnc_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmExport_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         If m_SignXML Then
             Me.Text = "Exportar/Assinar Documento XML CIUS 2.1.1 - "
@@ -158,7 +157,7 @@ Public Class frmExport
         Me.lblInfo.Refresh()
     End Sub
 
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles bt_File.Click
+    Private Sub bt_File_Click(sender As Object, e As EventArgs) Handles bt_File.Click
         With Me.oSave
             .Filter = "Ficheiros XML(*.xml)|*.xml"
             .FileName = m_FileExport

@@ -60,7 +60,7 @@ Public Class frmMsg
         End If
     End Sub
 
-    Private Sub FrmErro_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub frmMsg_Load(sender As Object, e As EventArgs) Handles Me.Load
         Me.Text = m_Titulo
         With My.Application.Info.Version
             ' The version is appended directly, so the title must end with its own separator, e.g.
