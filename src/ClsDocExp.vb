@@ -12,7 +12,7 @@ Imports LorvoLio.Cyraren
 ''' </summary>
 Public Class ClsDocExp
     Private m_Conn As SqlConnection
-    Private m_Messagem As String
+    Private m_Mensagem As String
     Private m_NumeroTxt As String
     Private m_TipoDocMSG As Integer
 
@@ -45,10 +45,10 @@ Public Class ClsDocExp
 
     Public Property Mensagem As String
         Get
-            Return m_Messagem
+            Return m_Mensagem
         End Get
         Set(value As String)
-            m_Messagem = value
+            m_Mensagem = value
         End Set
     End Property
 
@@ -117,7 +117,7 @@ Public Class ClsDocExp
             Dr = MyCmd.ExecuteReader()
         Catch ex As SqlException
             GetInfoDocumento = False
-            m_Messagem = "Obter Documento:" & ex.Message
+            m_Mensagem = "Obter Documento:" & ex.Message
         End Try
         If GetInfoDocumento = False Then
             Exit Function
@@ -140,7 +140,7 @@ Public Class ClsDocExp
                     GetInfoDocumento = True
                 Else
                     GetInfoDocumento = False
-                    m_Messagem = "Documento não autorizado para para este tipo de mensagem"
+                    m_Mensagem = "Documento não autorizado para para este tipo de mensagem"
                 End If
             Else
                 ' -1 in m_DocID and m_TipoDocMSG marks a document that was not found, and Tipo
@@ -149,7 +149,7 @@ Public Class ClsDocExp
                 m_TipoDocMSG = -1
                 m_NumeroTxt = ""
                 GetInfoDocumento = False
-                m_Messagem = "Documento não existe"
+                m_Mensagem = "Documento não existe"
             End If
 
             ' The reader must be closed before the next command runs on m_Conn.
@@ -158,11 +158,11 @@ Public Class ClsDocExp
         Catch ex As DataException
             Dr.Close()
             GetInfoDocumento = False
-            m_Messagem = "Dados Documento(D):" & ex.Message
+            m_Mensagem = "Dados Documento(D):" & ex.Message
         Catch ex As Exception
             Dr.Close()
             GetInfoDocumento = False
-            m_Messagem = "Dados Documento(G):" & ex.Message
+            m_Mensagem = "Dados Documento(G):" & ex.Message
         End Try
     End Function
 
@@ -316,7 +316,7 @@ Public Class ClsDocExp
             ' A failure here skips the main query. The XML header is still appended, but
             ' m_DadosXML stays empty and the method returns False.
             LoadDocumentoNC = False
-            m_Messagem = "Obter faturas associadas:" & ex.Message
+            m_Mensagem = "Obter faturas associadas:" & ex.Message
         End Try
 
         ' The empty Catch covers a Dr that is still Nothing because no reader was ever assigned.
@@ -335,7 +335,7 @@ Public Class ClsDocExp
                 Dr = MyCmd.ExecuteReader()
             Catch ex As SqlException
                 LoadDocumentoNC = False
-                m_Messagem = "Obter Documento:" & ex.Message
+                m_Mensagem = "Obter Documento:" & ex.Message
             End Try
 
         End If
@@ -1306,14 +1306,14 @@ Public Class ClsDocExp
                     Dr.Close()
                     m_DocID = -1
                     LoadDocumentoNC = False
-                    m_Messagem = "Documento não existe"
+                    m_Mensagem = "Documento não existe"
                 End If
 
             Catch ex As DataException
                 ' (D) marks a DataException and (G) any other exception. Dr.Close is called here
                 ' because a failure part way through the document leaves the reader open.
                 LoadDocumentoNC = False
-                m_Messagem = "Dados Documento(D):" & ex.Message
+                m_Mensagem = "Dados Documento(D):" & ex.Message
                 Dr.Close()
             Catch ex As Exception
                 Dr.Close()
@@ -1321,9 +1321,9 @@ Public Class ClsDocExp
                 ' iTemPDF still at 1 means the failure came from reading or encoding the PDF. Any
                 ' other exception is labelled (G).
                 If iTemPDF = 1 Then
-                    m_Messagem = "Documento PDF não existe (F):" & ex.Message
+                    m_Mensagem = "Documento PDF não existe (F):" & ex.Message
                 Else
-                    m_Messagem = "Dados Documento(G):" & ex.Message
+                    m_Mensagem = "Dados Documento(G):" & ex.Message
                 End If
 
             End Try
@@ -1455,7 +1455,7 @@ Public Class ClsDocExp
             Dr = MyCmd.ExecuteReader()
         Catch ex As SqlException
             LoadDocumentoFT = False
-            m_Messagem = "Obter Documento:" & ex.Message
+            m_Mensagem = "Obter Documento:" & ex.Message
         End Try
 
         Dim sBuilder As String
@@ -2355,12 +2355,12 @@ Public Class ClsDocExp
                     Dr.Close()
                     m_DocID = -1
                     LoadDocumentoFT = False
-                    m_Messagem = "Documento não existe"
+                    m_Mensagem = "Documento não existe"
                 End If
 
             Catch ex As DataException
                 LoadDocumentoFT = False
-                m_Messagem = "Dados Documento(D):" & ex.Message
+                m_Mensagem = "Dados Documento(D):" & ex.Message
                 Dr.Close()
             Catch ex As Exception
                 ' Closed here because a failure part way through leaves the reader open on the
@@ -2368,9 +2368,9 @@ Public Class ClsDocExp
                 Dr.Close()
                 LoadDocumentoFT = False
                 If iTemPDF = 1 Then
-                    m_Messagem = "Documento PDF não existe (F):" & ex.Message
+                    m_Mensagem = "Documento PDF não existe (F):" & ex.Message
                 Else
-                    m_Messagem = "Dados Documento(G):" & ex.Message
+                    m_Mensagem = "Dados Documento(G):" & ex.Message
                 End If
 
             End Try

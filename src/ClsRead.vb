@@ -31,7 +31,7 @@ Public Class ClsRead
     ''' Runs before every read, so any key missing from the file keeps these defaults. CIUSLine
     ''' defaults to 1.
     ''' </summary>
-    Private Sub Incializar()
+    Private Sub Inicializar()
 
         m_Empresa = ""
         m_Morada = ""
@@ -174,7 +174,7 @@ Public Class ClsRead
         Dim sTemp As String
         Dim sValor As String
 
-        Incializar()
+        Inicializar()
         Try
             fs = New FileStream(m_Path + "\PrgCIUS.txt", FileMode.Open, FileAccess.Read, FileShare.Read)
             ' Encoding.Default is the system ANSI code page on .NET Framework, so the file is read

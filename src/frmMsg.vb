@@ -1,11 +1,11 @@
 Public Class frmMsg
-    Private m_messagem As String
+    Private m_Mensagem As String
     Private m_WaitTime As Integer
     Private m_Titulo As String
     Private m_bWait As Boolean
     Public Sub New(Mensagem As String)
         Me.InitializeComponent()
-        m_messagem = Mensagem
+        m_Mensagem = Mensagem
         m_WaitTime = 0
         m_Titulo = "Exportar Documento CIUS 2.0.0 - "
         m_bWait = False
@@ -13,7 +13,7 @@ Public Class frmMsg
 
     Public Sub New(sTitulo As String, Mensagem As String, iWaitTime As Integer)
         Me.InitializeComponent()
-        m_messagem = Mensagem
+        m_Mensagem = Mensagem
         m_WaitTime = iWaitTime
         m_Titulo = sTitulo
         m_bWait = iWaitTime > 0
@@ -21,10 +21,10 @@ Public Class frmMsg
 
     Public Property Mensagem As String
         Get
-            Return m_messagem
+            Return m_Mensagem
         End Get
         Set(value As String)
-            m_messagem = value
+            m_Mensagem = value
         End Set
     End Property
 
@@ -78,7 +78,7 @@ Public Class frmMsg
             Me.btSair.Text = "Sair"
         End If
 
-        Me.lblInfo.Text = m_messagem
+        Me.lblInfo.Text = m_Mensagem
     End Sub
 
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
