@@ -231,7 +231,7 @@ Public Class ClsDocExp
         Dim MyCmd As New SqlCommand(sSql, m_Conn)
         Dim Dr As SqlDataReader = Nothing
 
-        Dim sCodMoeda As String = ""
+        Dim sValor As String = ""
 
         Dim dTotalInicialDoc As Decimal
 
@@ -354,28 +354,28 @@ Public Class ClsDocExp
                 If Dr.Read Then
 
                     'Cod CustomandID
-                    sCodMoeda = "urn:cen.eu:en16931:2017#compliant#urn:feap.gov.pt:CIUS-PT:2.1.2."
+                    sValor = "urn:cen.eu:en16931:2017#compliant#urn:feap.gov.pt:CIUS-PT:2.1.2."
                     Dim FieldX As String
-                    FieldX = FazItem(1, "cbc:CustomizationID", sCodMoeda)
+                    FieldX = FazItem(1, "cbc:CustomizationID", sValor)
                     sbBuilder.Append(FieldX)
 
                     'Codigo Origem Cliente
                     iIdEntidade = Dr.GetValue(Dr.GetOrdinal("IdEntidade"))
 
                     'ID (Numero)
-                    sCodMoeda = Dr.GetValue(Dr.GetOrdinal("SAFT_TxtNo"))
-                    FieldX = FazItem(1, "cbc:ID", sCodMoeda)
+                    sValor = Dr.GetValue(Dr.GetOrdinal("SAFT_TxtNo"))
+                    FieldX = FazItem(1, "cbc:ID", sValor)
                     sbBuilder.Append(FieldX)
 
                     'Data do Documento
-                    sCodMoeda = "" & Dr.GetValue(Dr.GetOrdinal("DataEmiDocumento"))
-                    FieldX = FazItem(1, "cbc:IssueDate", sCodMoeda)
+                    sValor = "" & Dr.GetValue(Dr.GetOrdinal("DataEmiDocumento"))
+                    FieldX = FazItem(1, "cbc:IssueDate", sValor)
                     sbBuilder.Append(FieldX)
 
                     ' 381 is the UNTDID 1001 code for a credit note. LoadDocumentoFT uses 380, the
                     ' commercial invoice code.
-                    sCodMoeda = "381"
-                    FieldX = FazItem(1, "cbc:CreditNoteTypeCode", sCodMoeda)
+                    sValor = "381"
+                    FieldX = FazItem(1, "cbc:CreditNoteTypeCode", sValor)
                     sbBuilder.Append(FieldX)
 
                     'obter o ATAssinatura
@@ -390,43 +390,43 @@ Public Class ClsDocExp
                         sSigla = sSigla.Substring(0, 1) & sSigla.Substring(10, 1) & sSigla.Substring(20, 1) & sSigla.Substring(30, 1)
                     End If
 
-                    sCodMoeda = "#NUMBER@ATCERTIFIEDPROGRAM#0047/AT#"
-                    FieldX = FazItem(1, "cbc:Note", sCodMoeda)
+                    sValor = "#NUMBER@ATCERTIFIEDPROGRAM#0047/AT#"
+                    FieldX = FazItem(1, "cbc:Note", sValor)
                     sbBuilder.Append(FieldX)
 
-                    sCodMoeda = "#HASHCODE@ATCERTIFIEDPROGRAM#" & sSigla & "#"
-                    FieldX = FazItem(1, "cbc:Note", sCodMoeda)
+                    sValor = "#HASHCODE@ATCERTIFIEDPROGRAM#" & sSigla & "#"
+                    FieldX = FazItem(1, "cbc:Note", sValor)
                     sbBuilder.Append(FieldX)
 
-                    sCodMoeda = "#DESCRIPTION@ATCERTIFIEDPROGRAM#" & sSigla & "-Processado por programa certificado n.0047/AT.#"
-                    FieldX = FazItem(1, "cbc:Note", sCodMoeda)
+                    sValor = "#DESCRIPTION@ATCERTIFIEDPROGRAM#" & sSigla & "-Processado por programa certificado n.0047/AT.#"
+                    FieldX = FazItem(1, "cbc:Note", sValor)
                     sbBuilder.Append(FieldX)
 
                     'Existe alguma Observação no Documento
-                    sCodMoeda = "" & Dr.GetValue(Dr.GetOrdinal("ObsDoc"))
+                    sValor = "" & Dr.GetValue(Dr.GetOrdinal("ObsDoc"))
                     ' Observations are trimmed, each CR LF becomes "|", and the text is split on
                     ' "|". A "|" typed in the text also starts a new note. Each piece is cut to
                     ' 500 characters and written as its own cbc:Note, empty pieces included.
-                    sCodMoeda = sCodMoeda.Trim
-                    If sCodMoeda.Length > 0 Then
-                        sCodMoeda = sCodMoeda.Replace(vbNewLine, "|")
+                    sValor = sValor.Trim
+                    If sValor.Length > 0 Then
+                        sValor = sValor.Replace(vbNewLine, "|")
                         Dim sObsAux() As String
-                        sObsAux = sCodMoeda.Split("|")
+                        sObsAux = sValor.Split("|")
                         For k = 0 To sObsAux.Length - 1
-                            sCodMoeda = sObsAux(k)
-                            If sCodMoeda.Length > 500 Then
-                                sCodMoeda = sCodMoeda.Substring(0, 500)
+                            sValor = sObsAux(k)
+                            If sValor.Length > 500 Then
+                                sValor = sValor.Substring(0, 500)
                             End If
 
-                            FieldX = FazItem(1, "cbc:Note", sCodMoeda)
+                            FieldX = FazItem(1, "cbc:Note", sValor)
                             sbBuilder.Append(FieldX)
                         Next
 
                     End If
 
                     'Cod Moeda
-                    sCodMoeda = sMoeda
-                    FieldX = FazItem(1, "cbc:DocumentCurrencyCode", sCodMoeda)
+                    sValor = sMoeda
+                    FieldX = FazItem(1, "cbc:DocumentCurrencyCode", sValor)
                     sbBuilder.Append(FieldX)
 
 
@@ -500,13 +500,13 @@ Public Class ClsDocExp
                         sbBuilder.Append(FieldX)
 
                         ' DocID 42 gives "DOC0000000042".
-                        sCodMoeda = "DOC" & m_Empresa.DocID.ToString("0000000000")
-                        FieldX = FazItem(2, "cbc:ID", sCodMoeda)
+                        sValor = "DOC" & m_Empresa.DocID.ToString("0000000000")
+                        FieldX = FazItem(2, "cbc:ID", sValor)
                         sbBuilder.Append(FieldX)
 
 
-                        sCodMoeda = "Versão PDF do documento"
-                        FieldX = FazItem(2, "cbc:DocumentDescription", sCodMoeda)
+                        sValor = "Versão PDF do documento"
+                        FieldX = FazItem(2, "cbc:DocumentDescription", sValor)
                         sbBuilder.Append(FieldX)
 
                         ' iTemPDF is 1 only around the file read and the Base64 step. An exception
@@ -814,10 +814,10 @@ Public Class ClsDocExp
                         ' DataDescarga goes through CDate. A null value becomes "", CDate throws
                         ' on it, and the whole document fails. The element text is the database
                         ' value's string form, not the CDate result.
-                        sCodMoeda = "" & Dr.GetValue(Dr.GetOrdinal("DataDescarga"))
+                        sValor = "" & Dr.GetValue(Dr.GetOrdinal("DataDescarga"))
                         .ActualDeliveryDate = New ActualDeliveryDateType()
-                        .ActualDeliveryDate.Value = CDate(sCodMoeda)
-                        FieldX = FazItem(2, "cbc:ActualDeliveryDate", sCodMoeda)
+                        .ActualDeliveryDate.Value = CDate(sValor)
+                        FieldX = FazItem(2, "cbc:ActualDeliveryDate", sValor)
                         sbBuilder.Append(FieldX)
 
                         ' When a LocalEntrega row matched (ComEntrega > 0), the address comes from
@@ -918,15 +918,15 @@ Public Class ClsDocExp
 
                     ' The value is assigned straight to String, so a null DescPagDocumento fails
                     ' the conversion. An empty one is written as "N/Indicado".
-                    sCodMoeda = Dr.GetValue(Dr.GetOrdinal("DescPagDocumento"))
-                    If sCodMoeda.Length = 0 Then
-                        sCodMoeda = "N/Indicado"
+                    sValor = Dr.GetValue(Dr.GetOrdinal("DescPagDocumento"))
+                    If sValor.Length = 0 Then
+                        sValor = "N/Indicado"
                     End If
 
                     FieldX = FazTag(1, "cac:PaymentTerms")
                     sbBuilder.Append(FieldX)
 
-                    FieldX = FazItem(4, "cbc:Note", sCodMoeda)
+                    FieldX = FazItem(4, "cbc:Note", sValor)
                     sbBuilder.Append(FieldX)
 
                     FieldX = FazTag(1, "/cac:PaymentTerms")
@@ -1138,7 +1138,7 @@ Public Class ClsDocExp
 
                     Dim TotalMercadoriaAcumulada As Decimal = 0
                     Dim Quantidades As Decimal = 0
-                    Dim DescontoIvaProduto As Decimal = 0
+                    Dim PercentagemIva As Decimal = 0
                     Dim aValDesconto(5) As Decimal
                     Dim aValTotal(5) As Decimal
 
@@ -1238,7 +1238,7 @@ Public Class ClsDocExp
                                 .Item.SellersItemIdentification.ID.Value = "" & Dr.GetValue(Dr.GetOrdinal("RefProduto"))
 
                                 'Percentagem de Iva
-                                DescontoIvaProduto = "" & Dr.GetValue(Dr.GetOrdinal("IvaLinhaDoc"))
+                                PercentagemIva = "" & Dr.GetValue(Dr.GetOrdinal("IvaLinhaDoc"))
 
 
                                 ' The line rate comes from IvaLinhaDoc. When it is 0, the line's
@@ -1246,8 +1246,8 @@ Public Class ClsDocExp
                                 ' LoadInfoLinhaNC writes them as AdditionalItemProperty entries.
                                 .Item.ClassifiedTaxCategory = New TaxCategoryType1
                                 .Item.ClassifiedTaxCategory.Percent = New PercentType1()
-                                .Item.ClassifiedTaxCategory.Percent.Value = DescontoIvaProduto
-                                If DescontoIvaProduto = 0 Then
+                                .Item.ClassifiedTaxCategory.Percent.Value = PercentagemIva
+                                If PercentagemIva = 0 Then
                                     'obter a informação da isenção
                                     .Item.ClassifiedTaxCategory.TaxExemptionReasonCode = New TaxExemptionReasonCodeType()
                                     .Item.ClassifiedTaxCategory.TaxExemptionReasonCode.Value = "" & Dr.GetValue(Dr.GetOrdinal("CodIsencao"))
@@ -1277,9 +1277,9 @@ Public Class ClsDocExp
                             ' vbCr. This keeps vbCr as the only split point that LoadInfoLinhaNC
                             ' sees.
                             BNota = True
-                            sCodMoeda = "" & Dr.GetValue(Dr.GetOrdinal("DesProduto"))
-                            sCodMoeda = sCodMoeda.Replace(vbCr, "")
-                            Auxlinha = Auxlinha & vbCr & sCodMoeda
+                            sValor = "" & Dr.GetValue(Dr.GetOrdinal("DesProduto"))
+                            sValor = sValor.Replace(vbCr, "")
+                            Auxlinha = Auxlinha & vbCr & sValor
                         End If
 
                     Loop
@@ -1387,7 +1387,7 @@ Public Class ClsDocExp
         Dim MyCmd As New SqlCommand(sSql, m_Conn)
         Dim Dr As SqlDataReader = Nothing
 
-        Dim sCodMoeda As String = ""
+        Dim sValor As String = ""
 
         Dim dTotalInicialDoc As Decimal
 
@@ -1493,24 +1493,24 @@ Public Class ClsDocExp
                         sbBuilder.Append(FieldX)
 
                         'Data do Documento
-                        sCodMoeda = "" & Dr.GetValue(Dr.GetOrdinal("DataEmiDocumento"))
+                        sValor = "" & Dr.GetValue(Dr.GetOrdinal("DataEmiDocumento"))
 
                         .IssueDate = New IssueDateType
                         ' The IssueDate text is the database value's string form, while the typed
                         ' field goes through CVTextoData.
-                        .IssueDate.Value = CVTextoData(sCodMoeda)
-                        FieldX = FazItem(1, "cbc:IssueDate", sCodMoeda)
+                        .IssueDate.Value = CVTextoData(sValor)
+                        FieldX = FazItem(1, "cbc:IssueDate", sValor)
                         sbBuilder.Append(FieldX)
 
                         'Data de Vencimento
-                        sCodMoeda = "" & Dr.GetValue(Dr.GetOrdinal("DataVencDocumento"))
+                        sValor = "" & Dr.GetValue(Dr.GetOrdinal("DataVencDocumento"))
 
                         .DueDate = New DueDateType
                         ' As with IssueDate, the DueDate text and the typed value come from the
                         ' same string by different routes.
-                        .DueDate.Value = CVTextoData(sCodMoeda)
+                        .DueDate.Value = CVTextoData(sValor)
 
-                        FieldX = FazItem(1, "cbc:DueDate", sCodMoeda)
+                        FieldX = FazItem(1, "cbc:DueDate", sValor)
                         sbBuilder.Append(FieldX)
 
                         'Codigo do Tipo Documento
@@ -1545,22 +1545,22 @@ Public Class ClsDocExp
                         sbBuilder.Append(FieldX)
 
                         'Existe alguma Observação no Documento
-                        sCodMoeda = "" & Dr.GetValue(Dr.GetOrdinal("ObsDoc"))
-                        sCodMoeda = sCodMoeda.Trim
-                        If sCodMoeda.Length > 0 Then
-                            sCodMoeda = sCodMoeda.Replace(vbNewLine, "|")
+                        sValor = "" & Dr.GetValue(Dr.GetOrdinal("ObsDoc"))
+                        sValor = sValor.Trim
+                        If sValor.Length > 0 Then
+                            sValor = sValor.Replace(vbNewLine, "|")
                             Dim sObsAux() As String
-                            sObsAux = sCodMoeda.Split("|")
+                            sObsAux = sValor.Split("|")
                             ' Grows Note to 3 + UBound: two observation pieces use slots 3 and 4.
                             ReDim Preserve .Note(3 + UBound(sObsAux))
                             For k = 3 To 3 + UBound(sObsAux)
                                 .Note(k) = New NoteType
-                                sCodMoeda = sObsAux(k - 3)
-                                If sCodMoeda.Length > 500 Then
-                                    sCodMoeda = sCodMoeda.Substring(0, 500)
+                                sValor = sObsAux(k - 3)
+                                If sValor.Length > 500 Then
+                                    sValor = sValor.Substring(0, 500)
                                 End If
 
-                                .Note(k).Value = sCodMoeda
+                                .Note(k).Value = sValor
                                 FieldX = FazItem(1, "cbc:Note", .Note(k).Value)
                                 sbBuilder.Append(FieldX)
                             Next
@@ -1918,12 +1918,12 @@ Public Class ClsDocExp
                         FieldX = FazTag(1, "cac:Delivery")
                         sbBuilder.Append(FieldX)
 
-                        sCodMoeda = "" & Dr.GetValue(Dr.GetOrdinal("DataDescarga"))
+                        sValor = "" & Dr.GetValue(Dr.GetOrdinal("DataDescarga"))
                         .Delivery(0).ActualDeliveryDate = New ActualDeliveryDateType()
                         ' A null DataDescarga becomes "", CDate throws on it, and the document
                         ' fails. The element text is the raw string, not the CDate result.
-                        .Delivery(0).ActualDeliveryDate.Value = CDate(sCodMoeda)
-                        FieldX = FazItem(2, "cbc:ActualDeliveryDate", sCodMoeda)
+                        .Delivery(0).ActualDeliveryDate.Value = CDate(sValor)
+                        FieldX = FazItem(2, "cbc:ActualDeliveryDate", sValor)
                         sbBuilder.Append(FieldX)
 
 
@@ -2205,11 +2205,11 @@ Public Class ClsDocExp
                     Dim Auxlinha As String = ""
 
                     Dim BNota As Boolean = False
-                    Dim LinhaNC As Integer = -1
+                    Dim LinhaFT As Integer = -1
 
                     Dim TotalMercadoriaAcumulada As Decimal = 0
                     Dim Quantidades As Decimal = 0
-                    Dim DescontoIvaProduto As Decimal = 0
+                    Dim PercentagemIva As Decimal = 0
                     Dim aValDesconto(5) As Decimal
                     Dim aValTotal(5) As Decimal
 
@@ -2223,10 +2223,10 @@ Public Class ClsDocExp
                             If m_Empresa.CIUSLine = 0 Then
                                 ' A held-back line gets its final note, description plus following
                                 ' text rows, and is written before this row replaces Auxlinha.
-                                If LinhaNC >= 0 Then
-                                    oDoc.InvoiceLine(LinhaNC).Note.Value = Auxlinha
+                                If LinhaFT >= 0 Then
+                                    oDoc.InvoiceLine(LinhaFT).Note.Value = Auxlinha
 
-                                    FieldX = LoadInfoLinha(oDoc, LinhaNC)
+                                    FieldX = LoadInfoLinha(oDoc, LinhaFT)
                                     sbBuilder.Append(FieldX)
 
                                     BNota = False
@@ -2245,11 +2245,11 @@ Public Class ClsDocExp
                                     Auxlinha = ("" & Dr.GetValue(Dr.GetOrdinal("DesProduto"))).Replace(vbCr, "")
                                 End If
                             End If
-                            LinhaNC += 1
+                            LinhaFT += 1
 
-                            ReDim Preserve oDoc.InvoiceLine(LinhaNC)
-                            oDoc.InvoiceLine(LinhaNC) = New InvoiceLineType1
-                            With oDoc.InvoiceLine(LinhaNC)
+                            ReDim Preserve oDoc.InvoiceLine(LinhaFT)
+                            oDoc.InvoiceLine(LinhaFT) = New InvoiceLineType1
+                            With oDoc.InvoiceLine(LinhaFT)
                                 .ID = New IDType
                                 .ID.Value = CInt("" & Dr.GetValue(Dr.GetOrdinal("NumLinhaDoc"))).ToString("000")
                                 .Note = New NoteType()
@@ -2290,14 +2290,14 @@ Public Class ClsDocExp
                                 .Item.SellersItemIdentification.ID.Value = "" & Dr.GetValue(Dr.GetOrdinal("RefProduto"))
 
                                 'Percentagem de Iva
-                                DescontoIvaProduto = "" & Dr.GetValue(Dr.GetOrdinal("IvaLinhaDoc"))
+                                PercentagemIva = "" & Dr.GetValue(Dr.GetOrdinal("IvaLinhaDoc"))
 
                                 .Item.ClassifiedTaxCategory = New TaxCategoryType1
                                 .Item.ClassifiedTaxCategory.Percent = New PercentType1()
-                                .Item.ClassifiedTaxCategory.Percent.Value = DescontoIvaProduto
+                                .Item.ClassifiedTaxCategory.Percent.Value = PercentagemIva
                                 ' Zero-rate lines store the line's exemption code and reason,
                                 ' which LoadInfoLinha writes as AdditionalItemProperty entries.
-                                If DescontoIvaProduto = 0 Then
+                                If PercentagemIva = 0 Then
                                     'obter a informação da isenção
                                     .Item.ClassifiedTaxCategory.TaxExemptionReasonCode = New TaxExemptionReasonCodeType()
                                     .Item.ClassifiedTaxCategory.TaxExemptionReasonCode.Value = "" & Dr.GetValue(Dr.GetOrdinal("CodIsencao"))
@@ -2315,7 +2315,7 @@ Public Class ClsDocExp
                             ' Text rows after the last product row are not written in this mode;
                             ' the write after the loop covers CIUSLine 0 only.
                             If m_Empresa.CIUSLine = 1 Then
-                                FieldX = LoadInfoLinha(oDoc, LinhaNC)
+                                FieldX = LoadInfoLinha(oDoc, LinhaFT)
                                 sbBuilder.Append(FieldX)
 
                                 Auxlinha = ""
@@ -2325,18 +2325,18 @@ Public Class ClsDocExp
                             ' vbCr inside the text is removed so that the added vbCr stays the
                             ' only split point.
                             BNota = True
-                            sCodMoeda = "" & Dr.GetValue(Dr.GetOrdinal("DesProduto"))
-                            sCodMoeda = sCodMoeda.Replace(vbCr, "")
-                            Auxlinha = Auxlinha & vbCr & sCodMoeda
+                            sValor = "" & Dr.GetValue(Dr.GetOrdinal("DesProduto"))
+                            sValor = sValor.Replace(vbCr, "")
+                            Auxlinha = Auxlinha & vbCr & sValor
                         End If
 
                     Loop
                     ' Writes the line still held back in CIUSLine 0 mode, with any text rows read
                     ' after it.
-                    If LinhaNC >= 0 And m_Empresa.CIUSLine = 0 Then
-                        oDoc.InvoiceLine(LinhaNC).Note.Value = Auxlinha
+                    If LinhaFT >= 0 And m_Empresa.CIUSLine = 0 Then
+                        oDoc.InvoiceLine(LinhaFT).Note.Value = Auxlinha
 
-                        FieldX = LoadInfoLinha(oDoc, LinhaNC)
+                        FieldX = LoadInfoLinha(oDoc, LinhaFT)
                         sbBuilder.Append(FieldX)
                     End If
 
@@ -2419,10 +2419,10 @@ Public Class ClsDocExp
                 sAux = sAux.Substring(0, 200)
             End If
 
-            ' vbCrLf converts to its first Char here, so the split is on vbCr alone, the separator
-            ' used when Auxlinha is built. Each non-blank piece becomes its own cbc:Note. Blank
-            ' pieces, such as the one left by a leading vbCr, are skipped.
-            aVet = .Note.Value.Split(vbCrLf)
+            ' The split is on vbCr, the separator used when Auxlinha is built. Each non-blank piece
+            ' becomes its own cbc:Note. Blank pieces, such as the one left by a leading vbCr, are
+            ' skipped.
+            aVet = .Note.Value.Split(vbCr)
             For i As Integer = 0 To aVet.Length - 1
                 If aVet(i).Trim.Length > 0 Then
                     FieldX = FazItem(2, "cbc:Note", aVet(i))
@@ -2598,9 +2598,9 @@ Public Class ClsDocExp
                 sAux = sAux.Substring(0, 200)
             End If
 
-            ' vbCrLf becomes its first Char, so the split is on vbCr, the separator used while
-            ' building Auxlinha. Blank pieces are skipped.
-            aVet = .Note.Value.Split(vbCrLf)
+            ' The split is on vbCr, the separator used while building Auxlinha. Blank pieces are
+            ' skipped.
+            aVet = .Note.Value.Split(vbCr)
             For i As Integer = 0 To aVet.Length - 1
                 If aVet(i).Trim.Length > 0 Then
                     FieldX = FazItem(2, "cbc:Note", aVet(i))
@@ -2758,17 +2758,17 @@ Public Class ClsDocExp
     Private Function ComeLetras(sPalavra As String) As String
         Dim I As Integer = 0
 
-        Dim iAux As String = ""
+        Dim sAux As String = ""
         Dim S As String = ""
 
         For I = 0 To sPalavra.Length - 1
             S = sPalavra.Substring(I, 1)
             If (S >= "0" And S <= "9") Then
-                iAux = iAux & S
+                sAux = sAux & S
             End If
         Next
 
-        Return iAux
+        Return sAux
     End Function
 
 
