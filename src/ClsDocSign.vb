@@ -53,8 +53,7 @@ Public Class ClsDocSign
 
             ' Example: PathSignDoc "D:\Out" and "C:\In\Fat1.pdf" give "D:\Out\Fat1_Assinado.pdf".
             ' NewPDF holds this name even when Sign throws.
-            sTmp = m_SignData.PathSignDoc + "\" + sPdf + "_Assinado.pdf"
-            m_NewPDF = sTmp
+            m_NewPDF = m_SignData.PathSignDoc + "\" + sPdf + "_Assinado.pdf"
 
             Dim baseUrl As String
             ' AmbienteTeste selects the test signing server; otherwise the production server is
@@ -64,22 +63,17 @@ Public Class ClsDocSign
             Else
                 baseUrl = "https://qscd.digitalsign.pt"
             End If
-            Dim AuthorizerID As String = m_SignData.AuthorizerID
-            Dim AuthorizerSecret As String = m_SignData.AuthorizerSecret
-            Dim CertAlias As String = m_SignData.certAlias
-            Dim sCert As String = m_SignData.Certificado
-
             'Chama o Signing Client com os respectivos parâmetros de assinatura
             Dim signer = New ClientServerSigning() With {
                 .SourcePlainPdf = m_FilePDF, ' Ficheiro PDF de origem
                 .DestinationSignedPdf = m_NewPDF, '  Ficheiro PDF de destino
                 .SignatureFieldName = "Assinatura", ' Campo de assinatura
-                .CertificateChain = New System.IO.FileStream(sCert, FileMode.Open, FileAccess.Read),
+                .CertificateChain = New System.IO.FileStream(m_SignData.Certificado, FileMode.Open, FileAccess.Read),
                 .AuthenticationToken = m_SignData.Token, ' Token de autenticação
                 .QscdServerBaseAddress = baseUrl, ' URL do Servidor de Assinatura
-                .CertificateAlias = CertAlias, '  Alias do certificado
-                .Seed = AuthorizerID,
-                .Secret = AuthorizerSecret, '  Chave secreta
+                .CertificateAlias = m_SignData.certAlias, '  Alias do certificado
+                .Seed = m_SignData.AuthorizerID,
+                .Secret = m_SignData.AuthorizerSecret, '  Chave secreta
                 .HashAlgorithmOID = "2.16.840.1.101.3.4.2.1", '  Algoritmo de Hash Seguro 256-bit
                 .Reason = "Validar documento", '  Razão para a assinatura
                 .Location = "Gestão Cyraren" ' Localização da assinatura
