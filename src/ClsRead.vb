@@ -192,39 +192,39 @@ Public Class ClsRead
                     sTemp = ""
                 End If
                 If sTemp = "=" Then
-                    sValor = linha.Substring(0, 2)
-                    sChave = linha.Substring(3)
-                    Select Case sValor
+                    sChave = linha.Substring(0, 2)
+                    sValor = linha.Substring(3)
+                    Select Case sChave
                         Case "01"
-                            m_Empresa = sChave.Trim() & ""
+                            m_Empresa = sValor.Trim()
                         Case "02"
-                            m_Morada = sChave.Trim() & ""
+                            m_Morada = sValor.Trim()
                         Case "03"
-                            m_Cidade = sChave.Trim() & ""
+                            m_Cidade = sValor.Trim()
                         Case "04"
-                            m_CPostal = sChave.Trim() & ""
+                            m_CPostal = sValor.Trim()
                         Case "05"
-                            m_NIF = sChave.Trim() & ""
+                            m_NIF = sValor.Trim()
 
                         Case "06"
-                            m_CSCity = sChave.Trim() & ""
+                            m_CSCity = sValor.Trim()
                         Case "07"
-                            m_CSNumero = sChave.Trim() & ""
+                            m_CSNumero = sValor.Trim()
                         Case "08"
                             '>>>>2018-11-05 Validação do sinal decimal na leitura do dado
                             If dValue.ToString("#.#").Substring(1, 1) = "." Then
-                                sChave = sChave.Replace(",", ".")
+                                sValor = sValor.Replace(",", ".")
                             Else
-                                sChave = sChave.Replace(".", ",")
+                                sValor = sValor.Replace(".", ",")
                             End If
                             '<<<<2018-11-05
-                            m_CSocial = sChave.Trim() & ""
+                            m_CSocial = sValor.Trim()
                         Case "09"
                             ' Implicit string-to-Integer conversion; text that is not a number
                             ' throws.
-                            m_DocID = sChave.Trim() & ""
+                            m_DocID = sValor.Trim()
                         Case "10"
-                            m_eSPapID = sChave.Trim() & ""
+                            m_eSPapID = sValor.Trim()
                             ' "[NONE]" clears the ID and sets eSPapOK False. Any other value,
                             ' including an empty one, sets eSPapOK True.
                             If m_eSPapID = "[NONE]" Then
@@ -234,15 +234,15 @@ Public Class ClsRead
                                 m_eSPapOK = True
                             End If
                         Case "11"
-                            m_Pais = sChave.Trim() & ""
+                            m_Pais = sValor.Trim()
                         Case "12"
-                            m_Telefone = sChave.Trim() & ""
+                            m_Telefone = sValor.Trim()
                         Case "13"
-                            m_Email = sChave.Trim() & ""
+                            m_Email = sValor.Trim()
                         Case "14"
-                            m_CIUSLine = sChave.Trim() & ""
+                            m_CIUSLine = sValor.Trim()
                         Case "15"
-                            m_FilePDF = sChave.Trim() & ""
+                            m_FilePDF = sValor.Trim()
 
                     End Select
                 End If
